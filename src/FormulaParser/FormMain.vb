@@ -322,6 +322,7 @@ Partial Public Class FormMain
 
                 ' Str puts a leading space before a positive number, for example " 2 cell(s)...".
                 dupmsg = Str(dupcells.Count) & " cell(s) with duplicate grid values were found."
+                File.WriteAllText(Path.Combine(Application.StartupPath, "Log.txt"), logmsg)
                 MsgBox(dupmsg & vbCrLf + "You must correct the error(s) before parsing can be completed." & vbCrLf + _
                        "View the Log.txt file for more details.", MsgBoxStyle.Exclamation, "Duplicate grid values error")
             End If
@@ -394,6 +395,7 @@ Partial Public Class FormMain
 
         ' Shown once per run, however many components failed to resolve.
         If blnPrv Then
+            File.WriteAllText(Path.Combine(Application.StartupPath, "Log.txt"), strLog)
             MsgBox("Problem encountered resolving ComponentCellId's used in formulas." & vbCrLf & vbCrLf & "View the Log.txt file for more details.", MsgBoxStyle.Exclamation, "Formula Components Problem")
         End If
 

@@ -45,7 +45,9 @@ Public Class Formula
 
         ' loop through characters in the formula and add a @ in
         ' front of any character preceded by a non character.
-        For i = 1 To frmlaLength
+        ' The end is checked on each pass, as the formula grows with each "@".
+        i = 1
+        Do While i <= frmlaLength
 
             strItem = Mid(strFormula, i, 1)
 
@@ -77,7 +79,8 @@ Public Class Formula
                 End If
             End If
 
-        Next i
+            i = i + 1
+        Loop
 
         ' ABS is exempt from the "@" marking.
         If InStr(1, strFormula, "@ABS") > 0 Then
@@ -319,6 +322,7 @@ Public Class Formula
                     Dim ref As Microsoft.Office.Interop.Excel.Range
                     If InStr(1, refString, "!") = 0 Then
                         'simple range reference in same workbook. Add to componentlookup
+                        wksFormula = wks
                         ref = wks.Range(refString)
                         Components.SheetName = wks.Name
                         Components.CellAddress = refString
@@ -328,13 +332,13 @@ Public Class Formula
                         Dim wSheet As String
                         refLoc = InStr(1, refString, "!")
                         wSheet = Mid(refString, 1, refLoc - 1)
-                        refString = Mid(refString, refLoc + 1)
-                        ' A cross-sheet reference reassigns the ByRef wksFormula, so after the
-                        ' call the caller's variable holds the last other sheet visited.
+                        ' Each reference reassigns the ByRef wksFormula, so after the call the
+                        ' caller's variable holds the sheet of the last reference. The formula
+                        ' keeps the sheet name; the component takes the cell address alone.
                         wksFormula = wks.Application.Worksheets(wSheet)
-                        ref = wksFormula.Range(refString)
+                        ref = wksFormula.Range(Mid(refString, refLoc + 1))
                         Components.SheetName = wksFormula.Name
-                        Components.CellAddress = refString
+                        Components.CellAddress = Mid(refString, refLoc + 1)
                     End If
                     ' A referenced cell that holds a formula is expanded in place inside
                     ' parentheses, so precedence survives. Example: with C1 = A1+B1, the formula
