@@ -14,7 +14,7 @@ namespace formulaModuleInterface
         /// <summary>An identifier: the menu item's name and the type attribute of the saved node.</summary>
         string getInternalName();
 
-        /// <summary>Places another module inside this one.</summary>
+        /// <summary>Places another module inside this one; restoring is true while a saved formula is loaded.</summary>
         void addControl(formulaModule module, bool restoring);
 
         /// <summary>True while this module itself has the keyboard focus.</summary>
