@@ -59,9 +59,9 @@ Friend Class Book
     End Function
 
     ''' <summary>
-    ''' Two sheets: "Sheet 1" (a space the parse removes) with a section "Costs" holding AVERAGEs,
-    ''' SUMs, a formula over formula cells, a cross-sheet reference, a grey and a black crossing;
-    ''' "Sheet2" with a section "Rates".
+    ''' Two sheets whose names lose their space on parsing: "Sheet 1" with a section "Costs" holding
+    ''' AVERAGEs, SUMs, a formula over formula cells, a cross-sheet reference, a grey and a black
+    ''' crossing; "Sheet 2" with a section "Rates".
     ''' </summary>
     Public Shared Function Budget() As Book
         Return New Book().Sheet("Sheet 1").Cells(
@@ -69,7 +69,7 @@ Friend Class Book
             "A3", "Rent", "C3", 100, "D3", 200, "E3", "=AVERAGE(C3:D3)",
             "A4", "Food", "C4", 50, "D4", 70, "E4", "=AVERAGE(C4:D4)",
             "A5", "Total", "C5", "=SUM(C3:C4)", "D5", "=SUM($D$3:D4)", "E5", "=E3+E4",
-            "A6", "Tax", "C6", "=Sheet2!C3*C5").Fill("D6", Grey).Fill("E6", Black).
-            Sheet("Sheet2").Cells("A1", "Rates", "C1", "Rate", "A3", "VAT", "C3", 0.2)
+            "A6", "Tax", "C6", "='Sheet 2'!C3*C5").Fill("D6", Grey).Fill("E6", Black).
+            Sheet("Sheet 2").Cells("A1", "Rates", "C1", "Rate", "A3", "VAT", "C3", 0.2)
     End Function
 End Class
