@@ -104,29 +104,32 @@ Public Class Range
     ''' <summary>The text the cell shows, results of formulas included.</summary>
     Public ReadOnly Property Text As String
         Get
-            If Cell Is Nothing Then Return ""
-            Return _sheet.Parent.Formatter.FormatCellValue(Cell, _sheet.Parent.Evaluator)
+            Dim c As ICell = Cell
+            If c Is Nothing Then Return ""
+            Return _sheet.Parent.Formatter.FormatCellValue(c, _sheet.Parent.Evaluator)
         End Get
     End Property
 
     ''' <summary>"=" and the formula for a formula cell, else the value as text.</summary>
     Public ReadOnly Property Formula As String
         Get
-            If Cell Is Nothing Then Return ""
-            Select Case Cell.CellType
-                Case CellType.Formula : Return "=" & Cell.CellFormula
-                Case CellType.Numeric : Return Cell.NumericCellValue.ToString(CultureInfo.InvariantCulture)
-                Case CellType.String : Return Cell.StringCellValue
-                Case CellType.Boolean : Return If(Cell.BooleanCellValue, "TRUE", "FALSE")
+            Dim c As ICell = Cell
+            If c Is Nothing Then Return ""
+            Select Case c.CellType
+                Case CellType.Formula : Return "=" & c.CellFormula
+                Case CellType.Numeric : Return c.NumericCellValue.ToString(CultureInfo.InvariantCulture)
+                Case CellType.String : Return c.StringCellValue
+                Case CellType.Boolean : Return If(c.BooleanCellValue, "TRUE", "FALSE")
                 Case CellType.Blank : Return ""
-                Case Else : Return _sheet.Parent.Formatter.FormatCellValue(Cell)
+                Case Else : Return _sheet.Parent.Formatter.FormatCellValue(c)
             End Select
         End Get
     End Property
 
     Public ReadOnly Property HasFormula As Boolean
         Get
-            Return Cell IsNot Nothing AndAlso Cell.CellType = CellType.Formula
+            Dim c As ICell = Cell
+            Return c IsNot Nothing AndAlso c.CellType = CellType.Formula
         End Get
     End Property
 
