@@ -105,6 +105,7 @@ namespace formulaParser
                     {
                         foundChild.Add((T)child);
                     }
+                    else foundChild.AddRange(FindChild<T>(child, childName));
                 }
                 else foundChild.Add((T)child);
             

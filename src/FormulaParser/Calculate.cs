@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Windows;
 
 
@@ -14,6 +15,8 @@ namespace formulaParser
     {
         /* Список поддерживаемых операций */
         static String[] _operators = new String[] { "arcsin", "asin", "arccos", "acos", "arctg", "atg", "arcctg", "actg", "sin", "cos", "tan", "ctg", "ln", "lg", "" };
+        /* Числа в выражении пишутся и читаются с запятой при любой культуре */
+        static NumberFormatInfo _format = new NumberFormatInfo() { NumberDecimalSeparator = "," };
 
         /**
         * Алгоритм простой:
@@ -28,8 +31,7 @@ namespace formulaParser
             if (!values.ContainsKey("pi")) values.Add("pi", Math.PI);
             if (!values.ContainsKey("e")) values.Add("e", Math.E);
             // Decimal points become commas so literals match the comma separator that
-            // getValuesFromStr scans for and that double.ToString produces when the current
-            // culture uses a comma.
+            // getValuesFromStr scans for and that every number written back into the string uses.
             str = str.Replace(".", ",");
             // Operator order matters: longer names such as "arcsin" come before "sin" so the
             // shorter name is not matched inside the longer one.
@@ -42,6 +44,7 @@ namespace formulaParser
                     // Measured from the opening parenthesis; for "sin(30)" with start 0, begin is
                     // 3 and len is 3, so the argument "30" is Substring(4, 2).
                     int len = findLenCloseScope(str, start + op.Length);
+                    if (len < 0) { error = "Не закрыта скобка"; return 0.0; }
                     double index = calc(str.Substring(start + op.Length + 1, len - 1), values, out error); /* рекурсивный вызов для полчения значения аргумента оператора */
                     if (error.CompareTo("") != 0) return 0.0;
                     // Inverse functions return degrees and direct functions take degrees, e.g.
@@ -59,34 +62,35 @@ namespace formulaParser
                     int end = start + op.Length + len + 1;
                     // The whole call, name plus parentheses, is replaced by its value, then the
                     // search restarts because the string length has changed.
-                    str = str.Substring(0, start) + index.ToString() + str.Substring(end, str.Length - end);
+                    str = str.Substring(0, start) + index.ToString(_format) + str.Substring(end, str.Length - end);
                     start = str.IndexOf(op + "(", StringComparison.CurrentCultureIgnoreCase);
                 }
             }
-            List<char> _listOps = new List<char> { '^', '*', '/', '%', '+', '-' };
+            List<String> _listOps = new List<String> { "^", "*/%", "+-" };
             // Each key is replaced wherever it occurs as a substring, so a key contained in
             // another name or function word is also substituted.
             foreach (String k in values.Keys) 
             {
-                String val = values[k].ToString();
+                String val = values[k].ToString(_format);
                 int start = -1;
                 start = str.IndexOf(k, StringComparison.CurrentCultureIgnoreCase);
                 while (start >= 0) /* если он есть в строке, производим вычисления */
                 {
                     str = str.Substring(0, start) + val + str.Substring(start + k.Length, str.Length - start - k.Length);
-                    start = str.IndexOf(k);
+                    start = str.IndexOf(k, start + val.Length, StringComparison.CurrentCultureIgnoreCase);
                 }
             }
-            // Operators are reduced one kind at a time in list order, '^' first and '-' last, each
-            // taking the rightmost occurrence first.
-            foreach (char op in _listOps)
+            // Operators are reduced by precedence, '^' first and from the right; then '*', '/' and
+            // '%' together, and last '+' and '-' together, each from the left.
+            foreach (String ops in _listOps)
             {
                 int pos = -1;
-                pos = str.LastIndexOf(op.ToString(), StringComparison.CurrentCultureIgnoreCase);
+                pos = ops == "^" ? str.LastIndexOf('^') : str.IndexOfAny(ops.ToCharArray(), 1);
                 // Position 0 is not treated as an operator, so a leading minus stays as the sign
                 // of the number.
                 while (pos > 0)
                 {
+                    char op = str[pos];
                     double val1 = 0, val2 = 0;
                     int cut_start = 0, cut_end = 0;
                     getValuesFromStr(str, pos, out cut_start, out cut_end, out val1, out val2, out error);
@@ -99,14 +103,14 @@ namespace formulaParser
                     if (op == '%') val1 = (val1 % val2);
                     // The operator and both operands, from cut_start to cut_end, are replaced by
                     // the result.
-                    str = str.Substring(0, cut_start) + val1.ToString() + str.Substring(cut_end, str.Length - cut_end);
-                    pos = str.LastIndexOf(op.ToString(), StringComparison.CurrentCultureIgnoreCase);
+                    str = str.Substring(0, cut_start) + val1.ToString(_format) + str.Substring(cut_end, str.Length - cut_end);
+                    pos = ops == "^" ? str.LastIndexOf('^') : str.IndexOfAny(ops.ToCharArray(), 1);
                 }
             }
             double res = 0.0;
-            // Whatever text remains must parse as a single number under the current culture;
+            // Whatever text remains must parse as a single number with a decimal comma;
             // otherwise an error message is returned with 0.
-            bool isDouble = double.TryParse(str, out res);
+            bool isDouble = double.TryParse(str, NumberStyles.Float, _format, out res);
             if(!isDouble) error = "Ошибка при конвертации";
             return res;
         }
@@ -146,6 +150,12 @@ namespace formulaParser
                 else
                 {
                     cut_start = i + 1;
+                    // A minus at the start or right after another operator is the operand's sign.
+                    if (str[i] == '-' && (i == 0 || "^*/%+-".IndexOf(str[i - 1]) >= 0))
+                    {
+                        val1 = -val1;
+                        cut_start = i;
+                    }
                     break;
                 }
             }
@@ -153,6 +163,7 @@ namespace formulaParser
             if (cut_start < 0) cut_start = 0;
             hasDot = false;
             cnt = 0;
+            int sign = 1;
             for (int i = pos + 1; i < str.Length; i++)
             {
                 if (str[i] == ',')
@@ -175,6 +186,7 @@ namespace formulaParser
                         val2 = val2 + ((str[i] - '0') / (Math.Pow(10,cnt)));
                     }
                 }
+                else if (i == pos + 1 && str[i] == '-') sign = -1; /* минус сразу после оператора - знак числа */
                 else
                 {
                     cut_end = i;
@@ -182,6 +194,7 @@ namespace formulaParser
                 }
             }
             if (cut_end < 0) cut_end = str.Length;
+            val2 *= sign;
         }
 
 

@@ -167,7 +167,7 @@ namespace formulaParser
             string text = formulaToText();
             string result = "";
             foreach(char c in text)
-                result += "\\u" + (int)c;
+                result += "\\u" + ((int)c).ToString("X4");
             Output o = new Output(result);
             o.Owner = this;
             o.ShowDialog();
@@ -188,7 +188,7 @@ namespace formulaParser
                 // An empty result means the dialog was cancelled, so nothing is evaluated.
                 if (inputs.Length == 0) return;
                 for (int i = 0; i < parameters.Length; i++)
-                    values.Add(parameters[i], (double)(inputs[i]));
+                    values[parameters[i]] = (double)(inputs[i]);
             }
             String err = "";
             double res = Calculate.calc(formulaToText(), values, out err);
@@ -289,7 +289,7 @@ namespace formulaParser
                             if (xr.LocalName == "node")
                                 if (xr.GetAttribute("type") == "parameters")
                                 {
-                                    paramsTb.Text = xr.ReadInnerXml();
+                                    paramsTb.Text = xr.ReadElementContentAsString();
                                     break;
                                 }
                     }
@@ -305,7 +305,7 @@ namespace formulaParser
                                 formulaModule fm = App.createNew(xr.GetAttribute("type"));
                                 
                                 if (fm == null)
-                                    xr.ReadSubtree();
+                                    xr.ReadSubtree().Close();
                                 else
                                 {
                                     formulaPanel.Children.Add(fm as Control);
@@ -364,7 +364,7 @@ namespace formulaParser
                 object[] inputs = InputBox.Box.Show("Значения", owner, par);
                 if (inputs.Length == 0) { error = "Значения не получены"; return 0.0; }
                 for (int i = 0; i < parameters.Length; i++)
-                    values.Add(parameters[i], (double)(inputs[i]));
+                    values[parameters[i]] = (double)(inputs[i]);
             }
             return Calculate.calc(formula, values, out error);
         }

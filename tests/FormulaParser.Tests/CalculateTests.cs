@@ -65,13 +65,16 @@ public class CalculateTests : IDisposable
         Assert.Equal(expected, calc(formula), 10);
     }
 
-    /// <summary>'^' first, then '*', '/', '%', '+', '-', each from its rightmost use.</summary>
+    /// <summary>'^' first, then '*', '/' and '%', then '+' and '-', each level from the left.</summary>
     [Theory]
     [InlineData("2+3*4^2", 50)]
     [InlineData("7%4+1", 4)]
-    [InlineData("8/4/2", 4)]
-    [InlineData("8-2-1", 7)]
+    [InlineData("8/4/2", 1)]
+    [InlineData("8/4*2", 4)]
+    [InlineData("8-2-1", 5)]
+    [InlineData("1-3-5", -7)]
     [InlineData("2-5", -3)]
+    [InlineData("2*(1-3)", -4)]
     public void OperatorsGoInTheirOrder(string formula, double expected)
     {
         Assert.Equal(expected, calc(formula), 10);
@@ -81,8 +84,16 @@ public class CalculateTests : IDisposable
     [InlineData("1,2,5+1", "Неверно задано число, возможно в нем лишняя запятая")]
     [InlineData("2+1,2,5", "Неверно задано число, возможно в нем лишняя запятая")]
     [InlineData("abc", "Ошибка при конвертации")]
+    [InlineData("(2+3", "Не закрыта скобка")]
     public void ReportsWhatIsNoNumber(string formula, string error)
     {
         Assert.Equal(0.0, calc(formula, error));
+    }
+
+    [Fact]
+    public void WorksUnderACultureWithADecimalPoint()
+    {
+        Thread.CurrentThread.CurrentCulture = new CultureInfo("en-US");
+        Assert.Equal(1.75, calc("sin(30)+x", values: new Dictionary<string, double> { { "x", 1.25 } }), 10);
     }
 }
