@@ -74,7 +74,7 @@ Partial Public Class FormMain
 
         Dim fullformula As String
         Dim simpleFormulaParts As String()
-        Dim AppException As ApplicationException
+        Dim AppException As Exception
         Dim formulaCompLookupRows() As FormulaCompIdLookup.ComponentLookupRow
         Dim tblFormulaCompIdLookup As FormulaCompIdLookup.ComponentLookupDataTable
 
@@ -103,12 +103,12 @@ Partial Public Class FormMain
         objApp.ScreenUpdating = False
         objApp.DisplayAlerts = False
 
-        'Open Workbook
-        objBook = objApp.Workbooks.Open(RobWorkbookPath, 0)
-
         ' The cleanup after this block closes the workbook without saving, so the sheet renames
         ' below never reach the file.
         Try
+            'Open Workbook
+            objBook = objApp.Workbooks.Open(RobWorkbookPath, 0)
+
             'Walk Workbook
             For Each objWs In objBook.Worksheets
                 'Removes any blank spaces that caused multiple sheets to cause "Cells collection is read only" in SetConfiguration
@@ -331,7 +331,7 @@ Partial Public Class FormMain
             MessageBox.Show(AppException.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
-        ' Runs after both success and a caught ApplicationException. Quit ends the hidden Excel
+        ' Runs after both success and a caught error, which is shown first. Quit ends the hidden Excel
         ' instance started above.
         objActiveSheet = Nothing
         If Not objBook Is Nothing Then

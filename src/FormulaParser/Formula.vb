@@ -24,6 +24,7 @@ Public Class Formula
         arrComponents = New ArrayList
         mainFormula = ""
         wksFormula = wks
+        sheetName = wks.Name
         ParseFormula(wks, r, wksFormula)
         Return (mainFormula)
     End Function
@@ -68,8 +69,8 @@ Public Class Formula
             itemVal = Asc(strItem)
             lastVal = Asc(lastItem)
 
-            If 65 <= itemVal And itemVal <= 122 Then
-                If lastVal < 65 Or 122 < itemVal Then
+            If (65 <= itemVal And itemVal <= 90) Or (97 <= itemVal And itemVal <= 122) Then
+                If lastVal < 65 Or 122 < lastVal Or (90 < lastVal And lastVal < 97) Then
                     ' Replace with a start position returns only the text from that position on,
                     ' so the untouched prefix has to be put back in front.
                     strFormula = Mid(strFormula, 1, (i - 1)) & Replace(strFormula, strItem, "@" & strItem, i, 1, CompareMethod.Text)
@@ -151,6 +152,8 @@ Public Class Formula
         End If
         r = Nothing
         oRange = Nothing
+        ' With every cell left out, the sum is 0.
+        If strReturn = "" Then strReturn = "+0"
         Return (Right(strReturn, Len(strReturn) - 1))
     End Function
 
@@ -177,6 +180,8 @@ Public Class Formula
 
         r = Nothing
         oRange = Nothing
+        ' With every cell left out, the sum is 0.
+        If strReturn = "" Then strReturn = "+0"
 
         ' Str puts a leading space before a positive number.
         Return ("(" & Right(strReturn, Len(strReturn) - 1) & ")/" & (Str(iCount)))
@@ -196,7 +201,6 @@ Public Class Formula
         Dim strFormula As String
 
         Try
-            sheetName = wks.Name
             cellAddress = r.Address(False, False)
 
             Dim strLeft As String
@@ -298,7 +302,7 @@ Public Class Formula
                 End If
 
                 itemVal = Asc(UCase(strItem))
-                If (IsNumeric(strItem) And blnComponentStarts) Or (strItem = "!") Or ((65 <= itemVal) And (itemVal <= 122)) Then
+                If (IsNumeric(strItem) And blnComponentStarts) Or (strItem = "!") Or ((65 <= itemVal) And (itemVal <= 90)) Then
                     Dim intStart As Integer
                     intStart = i
                     Do
@@ -306,8 +310,8 @@ Public Class Formula
                         'This assumes that the referenced range contains letters and numbers only
                         i = i + 1
                         strItem = Mid(strFormula, i, 1)
-                        itemVal = Asc(strItem)
-                    Loop Until i = frmlaLength Or Not (IsNumeric(strItem) Or (strItem = "!") Or ((65 <= itemVal) And (itemVal <= 122)))
+                        itemVal = Asc(UCase(strItem))
+                    Loop Until i = frmlaLength Or Not (IsNumeric(strItem) Or (strItem = "!") Or ((65 <= itemVal) And (itemVal <= 90)))
                     ' When the reference runs to the last character, the end moves one past it so
                     ' the final character is kept. Example: in "A1+B2" the scan for B2 stops at 5,
                     ' intEnd becomes 6, and refString is "B2".
@@ -326,6 +330,8 @@ Public Class Formula
                         ref = wks.Range(refString)
                         Components.SheetName = wks.Name
                         Components.CellAddress = refString
+                        ' In a formula expanded from another sheet, the text keeps that sheet's name.
+                        If wks.Name <> sheetName Then refString = wks.Name & "!" & refString
 
                     Else
                         Dim refLoc As Integer
@@ -349,7 +355,9 @@ Public Class Formula
                         If wks.Name = wksFormula.Name Then
                             ParseFormula(wks, ref, wksFormula)
                         Else
-                            ParseFormula(wksFormula, ref, wksFormula)
+                            ' The parentheses pass a copy, so the nested formula's own references
+                            ' can move wksFormula without moving its sheet.
+                            ParseFormula((wksFormula), ref, wksFormula)
                         End If
 
                         mainFormula = mainFormula & ")"
@@ -376,7 +384,7 @@ Public Class Formula
                 End If
 
             Next i
-        Catch ex As ApplicationException
+        Catch ex As Exception
             MessageBox.Show("Error parsing formula in sheet " & wks.Name & ", cell " & r.Address & ".", "Formula Parser Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             mainFormula = ""
         End Try

@@ -95,6 +95,24 @@ Public Class FormMainTests
     End Sub
 
     <Fact>
+    Public Sub AFormulaThatCantBeParsedIsReportedAndTheParseGoesOn()
+        Dim messages As New List(Of String)
+        Dim form = Parse(New Book().Sheet("S").Cells("A1", "Sec", "C1", "Col", "A3", "R1", "A4", "R2", "C3", "=MAX(C4)", "C4", 4).Save(), messages)
+        Assert.Equal({"Formula Parser Error: Error parsing formula in sheet S, cell $C$3."}, messages)
+        Assert.Equal({"1|S|Sec|Col|R1|C3|1|", "2|S|Sec|Col|R2|C4|0|"}, Rows(form.dsCell.Table1))
+    End Sub
+
+    <Fact>
+    Public Sub AWorkbookThatCantBeOpenedIsReportedAndExcelIsQuit()
+        Dim workbook As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xls")
+        File.WriteAllText(workbook, "not a workbook")
+        Dim messages As New List(Of String)
+        Dim form = Parse(workbook, messages)
+        Assert.StartsWith("Formula Parser: ", Assert.Single(messages))
+        Assert.Null(GetType(FormMain).GetField("objApp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(form))
+    End Sub
+
+    <Fact>
     Public Sub ComponentsOffTheGridAreReportedAndLogged()
         Dim messages As New List(Of String)
         Dim form = Parse(New Book().Sheet("S").Cells("A1", "Sec", "C1", "Col", "A3", "R", "C3", "=Z9*2").Save(), messages)
