@@ -85,7 +85,7 @@ namespace formulaParser
             foreach (String ops in _listOps)
             {
                 int pos = -1;
-                pos = ops == "^" ? str.LastIndexOf('^') : str.IndexOfAny(ops.ToCharArray(), 1);
+                pos = ops == "^" ? str.LastIndexOf('^') : str.IndexOfAny(ops.ToCharArray(), Math.Min(1, str.Length));
                 // Position 0 is not treated as an operator, so a leading minus stays as the sign
                 // of the number.
                 while (pos > 0)

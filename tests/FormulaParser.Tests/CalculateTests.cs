@@ -84,6 +84,7 @@ public class CalculateTests : IDisposable
     [InlineData("1,2,5+1", "Неверно задано число, возможно в нем лишняя запятая")]
     [InlineData("2+1,2,5", "Неверно задано число, возможно в нем лишняя запятая")]
     [InlineData("abc", "Ошибка при конвертации")]
+    [InlineData("", "Ошибка при конвертации")]
     [InlineData("(2+3", "Не закрыта скобка")]
     public void ReportsWhatIsNoNumber(string formula, string error)
     {
