@@ -54,8 +54,8 @@ Partial Public Class FormMain
         Dim objWs As Microsoft.Office.Interop.Excel.Worksheet
         Dim objRw As Microsoft.Office.Interop.Excel.Range
 
-        Dim c, r As Integer
-        Dim FirstEmptyRow, FirstEmptyCol As Integer
+        Dim c As Integer
+        Dim FirstEmptyRow As Integer
         Dim rowIdx() As Integer
         Dim colIdx() As Integer
         Dim rwCnt As Integer
@@ -70,13 +70,9 @@ Partial Public Class FormMain
 
         Dim tbl1 As Cell.Table1DataTable
         Dim datarows() As Cell.Table1Row
-        Dim newid As Integer
 
         Dim fullformula As String
-        Dim simpleFormulaParts As String()
         Dim AppException As Exception
-        Dim formulaCompLookupRows() As FormulaCompIdLookup.ComponentLookupRow
-        Dim tblFormulaCompIdLookup As FormulaCompIdLookup.ComponentLookupDataTable
 
         Dim dupcells As ArrayList
         Dim dupcell As Duplicate
@@ -87,11 +83,9 @@ Partial Public Class FormMain
         Dim i, j As Integer
         Dim ctr As Integer
 
-        Dim format0 As New Microsoft.Office.Interop.Excel.Worksheet
+        Dim wksFormula As New Microsoft.Office.Interop.Excel.Worksheet
 
         tbl1 = Me.dsCell.Table1
-
-        Dim table1RowsWithCellData(3) As Object
 
         dupcells = New ArrayList
 
@@ -134,7 +128,7 @@ Partial Public Class FormMain
 
                 'Walk diagonal top-to-bottom/left-to-right and Break when the current cell is empty
                 'use the break to set row and col variable which are the frist empty row/col diagnoal break
-                'FirstEmptyRow and FirstEmptyCol are the diagonal or count of sections
+                'FirstEmptyRow is the diagonal or count of sections
                 While True
                     ' Steps along A1, B2, C3 until a diagonal cell is blank. If D4 is the first
                     ' blank one, c is 4 and FirstEmptyRow is 3, meaning three sections.
@@ -262,10 +256,10 @@ Partial Public Class FormMain
                                     table1Row.OnSheetCalcInd = 1
 
                                     'the Formula
-                                    fullformula = Formula.GetFormula(objActiveSheet, objActiveSheet.Cells(row_idx, col_idx), format0)
+                                    fullformula = Formula.GetFormula(objActiveSheet, objActiveSheet.Cells(row_idx, col_idx), wksFormula)
 
                                     ' Pull the formula apart into its constituent parts
-                                    Formula.GetComponents(objActiveSheet, table1Row.CellAddress, fullformula, format0, Me.dsFormulaCompIdLookup)
+                                    Formula.GetComponents(objActiveSheet, table1Row.CellAddress, fullformula, wksFormula, Me.dsFormulaCompIdLookup)
 
                                     'Set ".Formula" to the returned formula text where ranges (e.g. "A142:A143") have been changed 
                                     'to use individual cells (e.g. "A142,A143")
@@ -278,12 +272,6 @@ Partial Public Class FormMain
                                 ' duplicate still uses a number. Saved CellIds can then have gaps.
                                 nextCellId = nextCellId + 1
                                 table1Row.CellId = nextCellId
-
-                                'add row
-                                table1RowsWithCellData(0) = table1Row.SheetName
-                                table1RowsWithCellData(1) = table1Row.SectionName
-                                table1RowsWithCellData(2) = table1Row.ColName
-                                table1RowsWithCellData(3) = table1Row.RowName
 
                                 'Next, check to see if the row already exists within the datatable
                                 datarows = tbl1.Select("SheetName = '" & table1Row.SheetName.Replace("'", "''") & "' AND SectionName = '" & table1Row.SectionName.Replace("'", "''") & "' AND ColName = '" & table1Row.ColName.Replace("'", "''") & "' AND RowName = '" & table1Row.RowName.Replace("'", "''") & "'")
@@ -362,7 +350,7 @@ Partial Public Class FormMain
         Dim blnPrv As Boolean = False
         Dim drow As FormulaCompIdLookup.ComponentLookupRow
         Dim caRows() As Cell.Table1Row
-        Dim strFl, strCo, strRp As String
+        Dim strFl, strCo As String
 
         For Each drow In dt.Rows
             strFl = "SheetName='" & drow.SheetName.Replace("'", "''") & "' And CellAddress='" & drow.CellAddress.Replace("'", "''") & "'"
@@ -405,14 +393,12 @@ Partial Public Class FormMain
     ''' Saves two tab-separated files in turn. Cancelling either dialog exits without any summary
     ''' message, and the cell file may already be written by then.
     ''' </summary>
-    Private Sub ButtonSaveToFiles_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonSaveToFiles.Click
+    Private Sub ButtonSaveToFiles_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonSaveToFiles.Click
         Dim saveDlgRslt As DialogResult
         Dim savefn As String
         Dim cellr As Cell.Table1Row
         Dim formulacompr As FormulaCompIdLookup.ComponentLookupRow
-        Dim fs As System.IO.FileStream
         Dim fcs As System.IO.StreamWriter
-        Dim AppException As ApplicationException
         Dim errorflag As Boolean = False
 
         'Set options for data save files

@@ -203,7 +203,6 @@ Public Class Formula
         Try
             cellAddress = r.Address(False, False)
 
-            Dim strLeft As String
             Dim intSum As Integer
             Dim intEnd As Integer
             Dim origLength As Integer
@@ -273,12 +272,6 @@ Public Class Formula
             'Parse through the formula looking for individual components such as cell addresses
             For i = 1 To frmlaLength
                 strItem = Mid(strFormula, i, 1)
-                'set previous item
-                If i > 1 Then
-                    strLeft = Mid(strFormula, (i - 1), 1)
-                Else
-                    strLeft = ""
-                End If
 
                 Dim blnComponentStarts As Boolean
                 Dim itemVal As Integer
