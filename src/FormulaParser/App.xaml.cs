@@ -103,11 +103,11 @@ namespace formulaParser
                     // Если задано имя, проверяем его
                     if (frameworkElement != null && frameworkElement.Name == childName)
                     {
-                        foundChild.Add((T)child);
+                        foundChild.Add(adequateChild);
                     }
                     else foundChild.AddRange(FindChild<T>(child, childName));
                 }
-                else foundChild.Add((T)child);
+                else foundChild.Add(adequateChild);
             
 
             }

@@ -37,32 +37,31 @@ namespace formulaParser
             // shorter name is not matched inside the longer one.
             foreach (String op in _operators) /* просматриваем каждый оператор */
             {
-                int start = -1;
-                start = str.IndexOf(op + "(", StringComparison.CurrentCultureIgnoreCase);
+                int start = str.IndexOf(op + "(", StringComparison.CurrentCultureIgnoreCase);
                 while (start >= 0) /* если он есть в строке, производим вычисления */
                 {
                     // Measured from the opening parenthesis; for "sin(30)" with start 0, begin is
                     // 3 and len is 3, so the argument "30" is Substring(4, 2).
                     int len = findLenCloseScope(str, start + op.Length);
                     if (len < 0) { error = "Не закрыта скобка"; return 0.0; }
-                    double index = calc(str.Substring(start + op.Length + 1, len - 1), values, out error); /* рекурсивный вызов для полчения значения аргумента оператора */
+                    double value = calc(str.Substring(start + op.Length + 1, len - 1), values, out error); /* рекурсивный вызов для полчения значения аргумента оператора */
                     if (error.CompareTo("") != 0) return 0.0;
                     // Inverse functions return degrees and direct functions take degrees, e.g.
                     // sin(30) gives 0,5 and asin(0,5) gives 30.
-                    if (op == "arcsin" || op == "asin") index = Math.Asin(index) * 180.0 / Math.PI;
-                    if (op == "arccos" || op == "acos") index = Math.Acos(index) * 180.0 / Math.PI;
-                    if (op == "arctg" || op == "atg") index = Math.Atan(index) * 180.0 / Math.PI;
-                    if (op == "arcctg" || op == "actg") index = Math.Atan(1 / index) * 180.0 / Math.PI;
-                    if (op == "sin") index = Math.Sin(index * Math.PI / 180.0);
-                    if (op == "cos") index = Math.Cos(index * Math.PI / 180.0);
-                    if (op == "tan") index = Math.Tan(index * Math.PI / 180.0);
-                    if (op == "ctg") index = 1 / Math.Tan(index * Math.PI / 180.0);
-                    if (op == "ln") index = Math.Log(index, Math.E);
-                    if (op == "lg") index = Math.Log10(index);
+                    if (op == "arcsin" || op == "asin") value = Math.Asin(value) * 180.0 / Math.PI;
+                    if (op == "arccos" || op == "acos") value = Math.Acos(value) * 180.0 / Math.PI;
+                    if (op == "arctg" || op == "atg") value = Math.Atan(value) * 180.0 / Math.PI;
+                    if (op == "arcctg" || op == "actg") value = Math.Atan(1 / value) * 180.0 / Math.PI;
+                    if (op == "sin") value = Math.Sin(value * Math.PI / 180.0);
+                    if (op == "cos") value = Math.Cos(value * Math.PI / 180.0);
+                    if (op == "tan") value = Math.Tan(value * Math.PI / 180.0);
+                    if (op == "ctg") value = 1 / Math.Tan(value * Math.PI / 180.0);
+                    if (op == "ln") value = Math.Log(value, Math.E);
+                    if (op == "lg") value = Math.Log10(value);
                     int end = start + op.Length + len + 1;
                     // The whole call, name plus parentheses, is replaced by its value, then the
                     // search restarts because the string length has changed.
-                    str = str.Substring(0, start) + index.ToString(_format) + str.Substring(end, str.Length - end);
+                    str = str.Substring(0, start) + value.ToString(_format) + str.Substring(end, str.Length - end);
                     start = str.IndexOf(op + "(", StringComparison.CurrentCultureIgnoreCase);
                 }
             }
@@ -72,8 +71,7 @@ namespace formulaParser
             foreach (String k in values.Keys) 
             {
                 String val = values[k].ToString(_format);
-                int start = -1;
-                start = str.IndexOf(k, StringComparison.CurrentCultureIgnoreCase);
+                int start = str.IndexOf(k, StringComparison.CurrentCultureIgnoreCase);
                 while (start >= 0) /* если он есть в строке, производим вычисления */
                 {
                     str = str.Substring(0, start) + val + str.Substring(start + k.Length, str.Length - start - k.Length);
@@ -84,8 +82,7 @@ namespace formulaParser
             // '%' together, and last '+' and '-' together, each from the left.
             foreach (String ops in _listOps)
             {
-                int pos = -1;
-                pos = ops == "^" ? str.LastIndexOf('^') : str.IndexOfAny(ops.ToCharArray(), Math.Min(1, str.Length));
+                int pos = ops == "^" ? str.LastIndexOf('^') : str.IndexOfAny(ops.ToCharArray(), Math.Min(1, str.Length));
                 // Position 0 is not treated as an operator, so a leading minus stays as the sign
                 // of the number.
                 while (pos > 0)
