@@ -101,7 +101,7 @@ namespace formulaParser
                     // The operator and both operands, from cut_start to cut_end, are replaced by
                     // the result.
                     str = str.Substring(0, cut_start) + val1.ToString(_format) + str.Substring(cut_end, str.Length - cut_end);
-                    pos = ops == "^" ? str.LastIndexOf('^') : str.IndexOfAny(ops.ToCharArray(), 1);
+                    pos = ops == "^" ? str.LastIndexOf('^') : str.IndexOfAny(ops.ToCharArray(), Math.Min(1, str.Length));
                 }
             }
             double res = 0.0;
